@@ -891,13 +891,16 @@ Public Class Logger
                             ProcessDataPTB(byteOut)
                             RichTextBox1.Text += Chr(byteOut)
                         Case "Disitest".ToLower
+                            strOut += Chr(byteOut)
                             ProcessDataDisitest(byteOut)
                         Case "Smarttest".ToLower
                             ProcessDataSmarttest(rawDat)
                             RichTextBox1.Text += Chr(byteOut)
                         Case "MettlerLost".ToLower
+                            strOut += Chr(byteOut)
                             ProcessDataMettlerLost(byteOut)
                         Case "Erweka".ToLower
+                            strOut += Chr(byteOut)
                             ProcessDataErweka(byteOut)
                         Case Else
                             RichTextBox1.Text = "Mode Not Found"
