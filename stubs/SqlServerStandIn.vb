@@ -23,7 +23,7 @@ Module SqlServerStandIn
     Sub Run(port As Integer, schemaFile As String, dbFile As String)
         Dim fresh As Boolean = dbFile Is Nothing OrElse Not File.Exists(dbFile)
         If dbFile Is Nothing Then
-            dbFile = Path.Combine(Path.GetTempPath(), "CalralorWeigher-" & port & ".db")
+            dbFile = Path.Combine(Path.GetTempPath(), "CalralorWeigher-" & Environment.ProcessId & ".db")
             File.Delete(dbFile)
         End If
         db = New SqliteConnection("Data Source=" & dbFile)
