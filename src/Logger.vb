@@ -822,9 +822,9 @@ Public Class Logger
     ''' </summary>
     Sub Connect()
         If connectProcess Then Exit Sub
+        connectProcess = True
         ScannerTCPClient = New TcpClient()
         ScannerTCPClient.BeginConnect(IPAddress, CInt(Port), AddressOf ConnectCallback, ScannerTCPClient)
-        connectProcess = True
     End Sub
 
     Private Sub Form1_Resize(sender As Object, e As EventArgs) Handles Me.Resize
