@@ -27,7 +27,7 @@ Public Class JobTests
 
     <Fact>
     Sub LoggerStartUpStoresThePasswordAndFillsTheGrid()
-        Query("insert into mettlerlost (MachineName, RTC, Temp) select @machinename, getdate(), '99'", "StartUp")
+        Query("insert into mettlerlost (MachineName, RTC, Temp) select @machinename, getdate(), @p0", "StartUp", "99")
         Dim logger As Logger = StartLogger("MettlerLost", "StartUp")
         Assert.True(WaitFor(Function() Grid(logger).Rows.Count = 1 AndAlso logger.lbStatus.Text.Contains("DisConnected")))
         Assert.Equal("Status Connection : DisConnected 127.0.0.1", logger.lbStatus.Text)
@@ -51,9 +51,9 @@ Public Class JobTests
 
     <Fact>
     Sub ReSendDeletesTheDoneRowsOfTheNewestTest()
-        Query("exec _smarttest_insert @machinename, 1, 250, 4, '14 Dec 2026 09:00:00'", "Resend")
+        Query("exec _smarttest_insert @machinename, @p0, @p1, @p2, @p3", "Resend", 1, 250, 4, New Date(2026, 12, 14, 9, 0, 0))
         Threading.Thread.Sleep(50)
-        Query("exec _smarttest_insert @machinename, 1, 250, 4, '15 Dec 2026 09:00:00'", "Resend")
+        Query("exec _smarttest_insert @machinename, @p0, @p1, @p2, @p3", "Resend", 1, 250, 4, New Date(2026, 12, 15, 9, 0, 0))
         Query("insert into SmartTestDone (SmartTestID) select SmartTestID from smarttest where MachineName=@machinename", "Resend")
         Dim logger As Logger = StartLogger("Smarttest", "Resend")
         Click(logger.btResend)
@@ -127,7 +127,7 @@ Public Class JobTests
 
     <Fact>
     Sub FinishBatchClosesTheOpenBatch()
-        Query("insert into HistoryErweka (MachineName, RTC, Tebal) select @machinename, getdate(), 4.2", "Erweka2")
+        Query("insert into HistoryErweka (MachineName, RTC, Tebal) select @machinename, getdate(), @p0", "Erweka2", 4.2D)
         Dim logger As Logger = StartLogger("Erweka", "Erweka2")
         Assert.True(WaitFor(Function() Grid(logger).Rows.Count = 1))
         Assert.Equal("Finish Batch", logger.btResend.Text)

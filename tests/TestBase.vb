@@ -71,10 +71,13 @@ Public MustInherit Class TestBase
         GetType(Button).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(button, {EventArgs.Empty})
     End Sub
 
-    ''' <summary>Runs SQL against the stand-in with @machinename bound.</summary>
-    Protected Shared Function Query(sql As String, machineName As String) As DataTable
+    ''' <summary>Runs SQL against the stand-in with @machinename and @p0, @p1, ... bound.</summary>
+    Protected Shared Function Query(sql As String, machineName As String, ParamArray values As Object()) As DataTable
         Dim sqlDA As New SqlDataAdapter(sql, "Server=" & SqlServer & ";uid=test;pwd=test;database=CalralorWeigher")
         sqlDA.SelectCommand.Parameters.AddWithValue("@machinename", machineName)
+        For i As Integer = 0 To values.Length - 1
+            sqlDA.SelectCommand.Parameters.AddWithValue("@p" & i, values(i))
+        Next
         Dim dt As New DataTable
         sqlDA.Fill(dt)
         Return dt
