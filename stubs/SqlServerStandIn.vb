@@ -396,7 +396,7 @@ Module SqlServerStandIn
     Private Function ReadValue(r As BinaryReader) As Object
         Dim type As Byte = r.ReadByte()
         Select Case type
-            Case &HE7, &HEF ' NVARCHAR, NCHAR
+            Case &HE7 ' NVARCHAR
                 Dim max As UShort = r.ReadUInt16()
                 r.ReadBytes(5)
                 If max = &HFFFF Then
@@ -435,10 +435,6 @@ Module SqlServerStandIn
                     Case 4 : Return CLng(r.ReadInt32())
                     Case Else : Return r.ReadInt64()
                 End Select
-            Case &H68 ' BITN
-                Return CLng(r.ReadByte())
-            Case &H6D ' FLTN
-                Return If(size = 4, CDbl(r.ReadSingle()), r.ReadDouble())
             Case &H6F ' DATETIMN
                 Dim days As Integer = r.ReadInt32()
                 Dim ticks As UInteger = r.ReadUInt32()
