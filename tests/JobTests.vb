@@ -23,6 +23,10 @@ Public Class JobTests
         Next
         main.Dispose()
         tooMany.Dispose()
+        ' Under Mono the disposed windows linger until their events are handled, and would
+        ' trouble the next test's Logger.
+        Dim settled As Date = Now.AddSeconds(1)
+        WaitFor(Function() Now > settled)
     End Sub
 
     <Fact>
