@@ -84,6 +84,9 @@ Public Class Logger
 
     Sub refreshDG()
         Task.Run(Sub()
+                     ' The refresh queries over its own copy of sql_conn, because the parsers go on
+                     ' writing through sql_conn on the UI thread meanwhile.
+                     Dim sql_conn As SqlConnection = CType(Me.sql_conn, ICloneable).Clone()
                      ' This is the default query, used by Smarttest. It takes the newest
                      ' WaktuTesting over all machines, then shows this machine's rows for that
                      ' time.

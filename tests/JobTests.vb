@@ -127,6 +127,9 @@ Public Class JobTests
         Assert.True(WaitFor(Function() Grid(logger).Rows.Count = 2))
         Assert.Equal({"2|4.25|10.02|88.00", "1|4.21|10.05|85.00"}, Grid(logger).Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", r("No"), r("Tebal"), r("Diameter"), r("Kekerasan"))).ToArray())
         Assert.True(WaitFor(Function() logger.RichTextBox1.Text.Contains("4.25; 10.02; 88")))
+        ' Lines that come back to back are all stored while the refresh after each is querying.
+        Feed(AddressOf logger.ProcessDataErweka, String.Concat(Enumerable.Repeat("4.30; 10.00; 90" & vbCr, 10)))
+        Assert.Equal(12, Query("select * from HistoryErweka where MachineName=@machinename", "Erweka1").Rows.Count)
     End Sub
 
     <Fact>

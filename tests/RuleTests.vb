@@ -2,12 +2,6 @@
 Public Class RuleTests
     Inherits TestBase
 
-    Private Shared Sub Feed(parser As Action(Of Short), text As String)
-        For Each c As Char In text
-            parser(AscW(c))
-        Next
-    End Sub
-
     <Fact>
     Sub ReportsWithoutTheirHeaderAreNotSaved()
         Dim mettler As Logger = StartLogger("Mettler", "NoHeader1")

@@ -39,8 +39,8 @@ Public MustInherit Class TestBase
         logger.Port = port
         logger.Show()
         loggers.Add(logger)
-        ' Under Mono the Load runs twice (setting MdiParent makes the window anew), and both
-        ' refreshes share sql_conn: the test goes on once they are done, as a user would.
+        ' Under Mono the Load runs twice (setting MdiParent makes the window anew): the test
+        ' goes on once both have filled the grid, as a user would.
         Dim settled As Date = Now.AddSeconds(1)
         WaitFor(Function() Now > settled)
         Return logger
@@ -49,6 +49,13 @@ Public MustInherit Class TestBase
     Protected Sub StartDevice(port As Short, printout As String)
         Dim standIns As String = Path.Combine(Root, "stubs", "bin", "Debug", "net10.0", "StandIns.dll")
         devices.Add(Process.Start(New ProcessStartInfo("dotnet", String.Format("""{0}"" device {1} ""{2}""", standIns, port, Sample(printout))) With {.UseShellExecute = False}))
+    End Sub
+
+    ''' <summary>Feeds a parser byte by byte, as the device would send the text.</summary>
+    Protected Shared Sub Feed(parser As Action(Of Short), text As String)
+        For Each c As Char In text
+            parser(AscW(c))
+        Next
     End Sub
 
     ''' <summary>Lets the UI thread run until the condition holds, or 30 seconds pass.</summary>
