@@ -837,9 +837,9 @@ Public Class Logger
 
     Private Sub Button1_Click_1(sender As Object, e As EventArgs) Handles btResend.Click
         If mode.ToLower() = "Erweka".ToLower() Then
-            ' This closes every open HistoryErweka row whatever its machinename, while refreshDG
-            ' lists only this machine's rows.
-            Dim sqlDA As New SqlDataAdapter("update HistoryErweka set waktufinish=getdate() where waktufinish is null", sql_conn)
+            ' This closes this machine's open HistoryErweka rows, the ones refreshDG lists.
+            Dim sqlDA As New SqlDataAdapter("update HistoryErweka set waktufinish=getdate() where waktufinish is null and machinename=@machinename", sql_conn)
+            sqlDA.SelectCommand.Parameters.AddWithValue("@machinename", MachineName)
             sqlDA.Fill(New DataSet)
             strOut = ""
             oldBuffOut = ""

@@ -135,6 +135,7 @@ Public Class JobTests
     <Fact>
     Sub FinishBatchClosesTheOpenBatch()
         Query("insert into HistoryErweka (MachineName, RTC, Tebal) select @machinename, getdate(), @p0", "Erweka2", 4.2D)
+        Query("insert into HistoryErweka (MachineName, RTC, Tebal) select @machinename, getdate(), @p0", "Erweka3", 4.2D)
         Dim logger As Logger = StartLogger("Erweka", "Erweka2")
         Assert.True(WaitFor(Function() Grid(logger).Rows.Count = 1))
         Assert.Equal("Finish Batch", logger.btResend.Text)
@@ -142,6 +143,7 @@ Public Class JobTests
         Assert.Equal(1, MessageBoxes)
         Assert.True(WaitFor(Function() Grid(logger).Rows.Count = 0))
         Assert.Equal(0, Query("select * from HistoryErweka where MachineName=@machinename and WaktuFinish is null", "Erweka2").Rows.Count)
+        Assert.Equal(1, Query("select * from HistoryErweka where MachineName=@machinename and WaktuFinish is null", "Erweka3").Rows.Count)
     End Sub
 
     <Fact>
