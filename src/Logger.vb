@@ -319,27 +319,32 @@ Public Class Logger
     ''' <summary>
     ''' CR ends a line and LF is ignored. After spaces are removed, a line must hold
     ''' thickness;diameter;hardness. For example, "4.21; 10.05; 85" gives "4.21", "10.05" and "85".
-    ''' A line with fewer than two semicolons makes Substring throw.
+    ''' A line that fails, such as a header with fewer than two semicolons, is dropped and the
+    ''' next line starts anew.
     ''' </summary>
     Sub ProcessDataErweka(dat As Short)
         Select Case dat
             Case 10 'linefeed
             Case 13 'new line
-                Dim str As String = datStr.Replace(" ", "")
-                Dim Tebal As String, Diameter As String, Kekerasan As String
-                Tebal = str.Substring(0, str.IndexOf(";"))
-                str = str.Substring(str.IndexOf(";") + 1)
-                Diameter = str.Substring(0, str.IndexOf(";"))
-                Kekerasan = str.Substring(str.IndexOf(";") + 1)
-                Dim sqlDA As New SqlDataAdapter("insert into HistoryErweka (machinename,rtc,tebal,diameter,kekerasan)select @machinename,getdate(),@tebal,@diameter,@kekerasan", sql_conn)
-                sqlDA.SelectCommand.Parameters.AddWithValue("@machinename", MachineName)
-                sqlDA.SelectCommand.Parameters.AddWithValue("@tebal", Tebal)
-                sqlDA.SelectCommand.Parameters.AddWithValue("@diameter", Diameter)
-                sqlDA.SelectCommand.Parameters.AddWithValue("@kekerasan", Kekerasan)
-                Dim dt As New DataTable
-                sqlDA.Fill(dt)
+                Try
+                    Dim str As String = datStr.Replace(" ", "")
+                    Dim Tebal As String, Diameter As String, Kekerasan As String
+                    Tebal = str.Substring(0, str.IndexOf(";"))
+                    str = str.Substring(str.IndexOf(";") + 1)
+                    Diameter = str.Substring(0, str.IndexOf(";"))
+                    Kekerasan = str.Substring(str.IndexOf(";") + 1)
+                    Dim sqlDA As New SqlDataAdapter("insert into HistoryErweka (machinename,rtc,tebal,diameter,kekerasan)select @machinename,getdate(),@tebal,@diameter,@kekerasan", sql_conn)
+                    sqlDA.SelectCommand.Parameters.AddWithValue("@machinename", MachineName)
+                    sqlDA.SelectCommand.Parameters.AddWithValue("@tebal", Tebal)
+                    sqlDA.SelectCommand.Parameters.AddWithValue("@diameter", Diameter)
+                    sqlDA.SelectCommand.Parameters.AddWithValue("@kekerasan", Kekerasan)
+                    Dim dt As New DataTable
+                    sqlDA.Fill(dt)
 
-                refreshDG()
+                    refreshDG()
+                Catch ex As Exception
+
+                End Try
                 datStr = ""
             Case Else
                 datStr += Chr(dat)
