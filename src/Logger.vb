@@ -1033,11 +1033,13 @@ Public Class Logger
                                      strIn = strIn.Substring(strIn.IndexOf(Chr(10)) + 1)
                                  Loop
 
-                                 ' Processed and Error must exist under the folder. Rows inserted
-                                 ' before a parse failure stay in the table when the file goes to
-                                 ' Error.
+                                 ' Processed and Error must exist under the folder, and a file
+                                 ' of the same name there is replaced. Rows inserted before a
+                                 ' parse failure stay in the table when the file goes to Error.
+                                 File.Delete(Path.Combine(di.FullName & "/Processed", fi.Name))
                                  File.Move(Path.Combine(di.FullName, fi.Name), Path.Combine(di.FullName & "/Processed", fi.Name))
                              Catch ex As Exception
+                                 File.Delete(Path.Combine(di.FullName & "/Error", fi.Name))
                                  File.Move(Path.Combine(di.FullName, fi.Name), Path.Combine(di.FullName & "/Error", fi.Name))
                                  Invoke(Sub()
                                             lbStatus.Text = "Status : " & ex.Message

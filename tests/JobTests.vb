@@ -151,10 +151,16 @@ Public Class JobTests
         Dim wht As String = Path.Combine(Folder, "wht")
         Directory.CreateDirectory(Path.Combine(wht, "Processed"))
         Directory.CreateDirectory(Path.Combine(wht, "Error"))
+        ' Files of the same names that went there before are replaced.
+        For Each earlier As String In {"Processed/B001.csv", "Error/B001.csv", "Error/B002.csv"}
+            File.WriteAllText(Path.Combine(wht, earlier), "")
+        Next
         File.Copy(Sample("B001.csv"), Path.Combine(wht, "B001.csv"))
         File.WriteAllText(Path.Combine(wht, "B002.csv"), "1;1;Tablet A;HRD" & vbCrLf)
         Dim logger As Logger = StartLogger("WHT", "Wht1", 0, wht)
-        Assert.True(WaitFor(Function() File.Exists(Path.Combine(wht, "Processed", "B001.csv")) AndAlso File.Exists(Path.Combine(wht, "Error", "B002.csv"))))
+        Assert.True(WaitFor(Function() Directory.GetFiles(wht).Length = 0))
+        Assert.Equal(File.ReadAllText(Sample("B001.csv")), File.ReadAllText(Path.Combine(wht, "Processed", "B001.csv")))
+        Assert.Equal("1;1;Tablet A;HRD" & vbCrLf, File.ReadAllText(Path.Combine(wht, "Error", "B002.csv")))
         Dim dt As DataTable = Query("select Batch, Number, Deskripsi, HRD, Value, Counter, RSO, DateString, TimeString from wht where MachineName=@machinename order by Number", "Wht1")
         Assert.Equal({"B001|1|Tablet A|HRD|12.500|1|RSO1|15.12.2026|10:45:00", "B001|2|Tablet A|HRD|13.100|2|RSO1|15.12.2026|10:46:00"}, dt.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray)).ToArray())
     End Sub
