@@ -87,10 +87,9 @@ Public Class Logger
                      ' The refresh queries over its own copy of sql_conn, because the parsers go on
                      ' writing through sql_conn on the UI thread meanwhile.
                      Dim sql_conn As SqlConnection = CType(Me.sql_conn, ICloneable).Clone()
-                     ' This is the default query, used by Smarttest. It takes the newest
-                     ' WaktuTesting over all machines, then shows this machine's rows for that
-                     ' time.
-                     Dim sqlDA As New SqlDataAdapter("declare @waktu datetime select top 1 @waktu=WaktuTesting from smarttest order by rtc desc select SampleNo,Weight,Thickness,Diameter,Hardness,RTC from _smarttest_data where machinename=@machinename and waktutesting=@waktu order by SampleNo", sql_conn)
+                     ' This is the default query, used by Smarttest. It takes this machine's
+                     ' newest WaktuTesting, then shows its rows for that time.
+                     Dim sqlDA As New SqlDataAdapter("declare @waktu datetime select top 1 @waktu=WaktuTesting from smarttest where machinename=@machinename order by rtc desc select SampleNo,Weight,Thickness,Diameter,Hardness,RTC from _smarttest_data where machinename=@machinename and waktutesting=@waktu order by SampleNo", sql_conn)
                      Select Case mode.ToLower
                          Case "WHT".ToLower
                              sqlDA = New SqlDataAdapter("select top 1 * from wht where machinename=@machinename order by rtc desc", sql_conn)
@@ -158,14 +157,14 @@ Public Class Logger
                                     DataGridView1.Columns("SampleNo").HeaderText = "Sample No"
                                 End If
 
-                                ' The first row is taken as the newest. That holds for the rtc
-                                ' desc queries, but the default query orders by SampleNo.
+                                ' The first row's WaktuInput is shown where there is one, else
+                                ' the newest RTC, as the default query orders by SampleNo.
                                 If DT.Rows.Count > 0 Then
                                     If DataGridView1.Columns.Contains("WaktuInput") Then
                                         Dim DT2 As Date = DT.Rows(0)("WaktuInput")
                                         lbLastUpdate.Text = "Last Update : " & DT2.ToString("dd MMM yyyy HH:mm:ss")
                                     Else
-                                        Dim DT2 As Date = DT.Rows(0)("RTC")
+                                        Dim DT2 As Date = DT.Compute("max(RTC)", "")
                                         lbLastUpdate.Text = "Last Update : " & DT2.ToString("dd MMM yyyy HH:mm:ss")
                                     End If
                                 End If
@@ -851,10 +850,11 @@ Public Class Logger
             RichTextBox1.Text = ""
             refreshDG()
         Else
-            ' This deletes the SmartTestDone rows linked to the SmartTest rows that share the
-            ' newest WaktuTesting.
-            Dim sqlDA As New SqlDataAdapter("declare @waktu datetime select top 1 @waktu=WaktuTesting from smarttest order by rtc desc " &
+            ' This deletes the SmartTestDone rows linked to the SmartTest rows that share this
+            ' machine's newest WaktuTesting.
+            Dim sqlDA As New SqlDataAdapter("declare @waktu datetime select top 1 @waktu=WaktuTesting from smarttest where machinename=@machinename order by rtc desc " &
                                             "delete smarttestdone from SmartTestDone p left join SmartTest dt on p.SmartTestID=dt.smarttestid where WaktuTesting=@waktu ", sql_conn)
+            sqlDA.SelectCommand.Parameters.AddWithValue("@machinename", MachineName)
             sqlDA.Fill(New DataSet)
         End If
         MsgBox("Done")
