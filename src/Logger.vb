@@ -830,6 +830,7 @@ Public Class Logger
     Sub Connect()
         If connectProcess Then Exit Sub
         connectProcess = True
+        If ScannerTCPClient IsNot Nothing Then ScannerTCPClient.Close()
         ScannerTCPClient = New TcpClient()
         ScannerTCPClient.BeginConnect(IPAddress, CInt(Port), AddressOf ConnectCallback, ScannerTCPClient)
     End Sub
