@@ -43,31 +43,30 @@ Public Class Logger
     Sub OpenFile()
         If OpenFileDialog1.ShowDialog() = DialogResult.OK Then
             'GET THE  FILE AND OPEN IT
-            Dim x As FileStream = System.IO.File.Open(OpenFileDialog1.FileName, FileMode.Open)
-            datStr = ""
-            ' The Short counter limits the file to 32767 bytes; a longer file overflows it.
-            For i As Short = 1 To x.Length
-                Dim byteOut As Short = x.ReadByte()
-                Dim dat As Short = byteOut
-                strOut += Chr(byteOut)
+            Using x As FileStream = System.IO.File.Open(OpenFileDialog1.FileName, FileMode.Open)
+                datStr = ""
+                For i As Integer = 1 To x.Length
+                    Dim byteOut As Short = x.ReadByte()
+                    Dim dat As Short = byteOut
+                    strOut += Chr(byteOut)
 
-                ' Only these four modes parse a replayed file. In the others the bytes reach
-                ' strOut and nothing more.
-                Select Case mode.ToLower
-                    Case "Erweka".ToLower
-                        ProcessDataErweka(byteOut)
-                    Case "Disitest".ToLower
-                        ProcessDataDisitest(byteOut)
-                    Case "Smarttest".ToLower
-                        ProcessDataSmarttest(dat)
-                        RichTextBox1.Text += Chr(byteOut)
-                    Case "MettlerLost".ToLower
-                        ProcessDataMettlerLost(byteOut)
-                End Select
+                    ' Only these four modes parse a replayed file. In the others the bytes reach
+                    ' strOut and nothing more.
+                    Select Case mode.ToLower
+                        Case "Erweka".ToLower
+                            ProcessDataErweka(byteOut)
+                        Case "Disitest".ToLower
+                            ProcessDataDisitest(byteOut)
+                        Case "Smarttest".ToLower
+                            ProcessDataSmarttest(dat)
+                            RichTextBox1.Text += Chr(byteOut)
+                        Case "MettlerLost".ToLower
+                            ProcessDataMettlerLost(byteOut)
+                    End Select
 
-                cntClear = 0
-            Next
-            x.Close()
+                    cntClear = 0
+                Next
+            End Using
 
             Select Case mode.ToLower
                 Case "Smarttest".ToLower
