@@ -248,7 +248,7 @@ Public Class Logger
             sqlDA.SelectCommand.Parameters.AddWithValue("@p" & i.ToString, args(i))
         Next
         ' The time is sent as text in "dd MMM yyyy HH:mm:ss". MMM follows the current culture,
-        ' which Form1_Load fixes to en-US, so the month name stays English.
+        ' which Logger_Load fixes to en-US, so the month name stays English.
         sqlDA.SelectCommand.Parameters.AddWithValue("@waktu", waktu.ToString("dd MMM yyyy HH:mm:ss"))
         sqlDA.Fill(New DataSet)
     End Sub
@@ -733,7 +733,7 @@ Public Class Logger
         Return CipherText
 
     End Function
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub Logger_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         If My.Computer.Name = "DEV-PC1" Then Button2.Visible = True
         waktu = Now()
         Me.MdiParent = Form1
@@ -834,12 +834,12 @@ Public Class Logger
         ScannerTCPClient.BeginConnect(IPAddress, CInt(Port), AddressOf ConnectCallback, ScannerTCPClient)
     End Sub
 
-    Private Sub Form1_Resize(sender As Object, e As EventArgs) Handles Me.Resize
+    Private Sub Logger_Resize(sender As Object, e As EventArgs) Handles Me.Resize
         DataGridView1.Height = Me.Height - DataGridView1.Top - 50
         RichTextBox1.Height = Me.Height - RichTextBox1.Top - 50
     End Sub
 
-    Private Sub Button1_Click_1(sender As Object, e As EventArgs) Handles btResend.Click
+    Private Sub btResend_Click(sender As Object, e As EventArgs) Handles btResend.Click
         If mode.ToLower() = "Erweka".ToLower() Then
             ' This closes this machine's open HistoryErweka rows, the ones refreshDG lists.
             Dim sqlDA As New SqlDataAdapter("update HistoryErweka set waktufinish=getdate() where waktufinish is null and machinename=@machinename", sql_conn)
@@ -942,7 +942,7 @@ Public Class Logger
         tmRead.Enabled = True
     End Sub
 
-    Private Sub Button2_Click_1(sender As Object, e As EventArgs) Handles Button2.Click
+    Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
         OpenFile()
     End Sub
 
