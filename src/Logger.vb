@@ -19,7 +19,7 @@ Public Class Logger
     ''' This is the record buffer for the multi-line modes. Each form runs one mode, so no two
     ''' parsers fill it at once.
     ''' </summary>
-    Dim dataBoska As String = ""
+    Dim dataRecord As String = ""
     Dim clearText As Boolean = False
     Dim StartSampling As Date = Now()
 
@@ -31,8 +31,8 @@ Public Class Logger
     ''' Port is a Short, so only ports up to 32767 fit.
     ''' </summary>
     Public Port As Short = "5301"
-    Dim ScannerTCPClient As TcpClient
-    Dim ScannerStream As NetworkStream
+    Dim DeviceTCPClient As TcpClient
+    Dim DeviceStream As NetworkStream
     Dim connectProcess As Boolean = False
     Public mode As String = "Disitest"
 
@@ -350,23 +350,23 @@ Public Class Logger
     End Sub
 
     ''' <summary>
-    ''' This keeps every line, minus its CR, in dataBoska. Once an LF closes a buffer containing
+    ''' This keeps every line, minus its CR, in dataRecord. Once an LF closes a buffer containing
     ''' "Sum", the following LF ends the record, so the line after the Sum line is still included.
     ''' The record is saved only if it holds the statistics header and is discarded otherwise.
     ''' </summary>
     Sub ProcessDataMettler(dat As Short)
-        If dat <> 13 Then dataBoska += Chr(dat)
+        If dat <> 13 Then dataRecord += Chr(dat)
         If dat = 10 Then
             If sumMode Then
                 sumMode = False
-                If dataBoska.Contains("------ Statistics ------") Then
-                    SaveMettler(dataBoska)
+                If dataRecord.Contains("------ Statistics ------") Then
+                    SaveMettler(dataRecord)
                 End If
-                dataBoska = ""
+                dataRecord = ""
                 strOut = ""
                 clearText = True
             End If
-            If dataBoska.Contains("Sum") Then
+            If dataRecord.Contains("Sum") Then
                 sumMode = True
             End If
         End If
@@ -486,15 +486,15 @@ Public Class Logger
     End Sub
 
     ''' <summary>
-    ''' Every byte, CR and LF included, goes into dataBoska, and either terminator processes the
+    ''' Every byte, CR and LF included, goes into dataRecord, and either terminator processes the
     ''' buffer. With CR+LF, the lone LF that follows fails to parse and is dropped. It still clears
     ''' the buffers and refreshes the grid.
     ''' </summary>
     Sub ProcessDataPTB(dat As Short)
-        dataBoska += Chr(dat)
+        dataRecord += Chr(dat)
         If dat = 13 Or dat = 10 Then
             Try
-                If dataBoska.Contains("Start") Then
+                If dataRecord.Contains("Start") Then
                     ' All rows until the next Start line share this StartSampling, which refreshDG
                     ' uses to pick out the latest run.
                     StartSampling = Now()
@@ -504,9 +504,9 @@ Public Class Logger
                         ' separator. "T1 S1 H 1 85.2 N" then splits into Tipe T1, SN S1, mode H,
                         ' number 1 and value 85.2. The value needs a separator after it, which the
                         ' unit provides.
-                        dataBoska = dataBoska.Replace("     ", ";").Replace(" ", ";")
+                        dataRecord = dataRecord.Replace("     ", ";").Replace(" ", ";")
                         Dim str As String
-                        str = dataBoska
+                        str = dataRecord
                         Dim Tipe As String, SN As String, TestMode As String, Number As String, Value As String
                         Tipe = str.Substring(0, str.IndexOf(";"))
                         str = str.Substring(str.IndexOf(";") + 1)
@@ -537,7 +537,7 @@ Public Class Logger
                     End Try
                 End If
                 strOut = ""
-                dataBoska = ""
+                dataRecord = ""
                 clearText = True
                 refreshDG()
             Catch ex As Exception
@@ -556,7 +556,7 @@ Public Class Logger
         Dim dt As New DataTable
         sqlDA.Fill(dt)
         Dim lastID As Integer = dt.Rows(0)("LastID")
-        Dim savedIni As Boolean = False, savedTotItem As Boolean = False, savedFinal As Boolean = False
+        Dim afterAccessories As Boolean = False, moistureContentNext As Boolean = False, measurementEndNext As Boolean = False
         Do While (data.IndexOf(Chr(10)) > -1)
             Dim row As String = data.Substring(0, data.IndexOf(Chr(10)))
             ' Rows are matched by label. "Moisture Content" and "Measurement end" carry their
@@ -567,25 +567,25 @@ Public Class Logger
             If row.Contains("Drying Prog") Then saveToBoska("DryingProd", row, "Drying Prog", lastID)
             If row.Contains("Drying Temp") Then saveToBoska("", row, "Drying Temp", lastID)
             If row.Contains("Switch Off") Then saveToBoska("", row, "Switch Off", lastID)
-            If row.Contains("Accessories") Then savedIni = True
+            If row.Contains("Accessories") Then afterAccessories = True
             ' Start Weight is saved only after the Accessories line, so a Start Weight label
             ' earlier in the report is ignored.
-            If row.Contains("Start Weight") And savedIni Then saveToBoska("", row, "Start Weight", lastID)
+            If row.Contains("Start Weight") And afterAccessories Then saveToBoska("", row, "Start Weight", lastID)
             If row.Contains("Total time") Then saveToBoska("", row, "Total time", lastID)
             If row.Contains("Dry Weight") Then saveToBoska("", row, "Dry Weight", lastID)
-            If savedTotItem Then
+            If moistureContentNext Then
                 saveToBoska("", row, "Moisture Content", lastID)
-                savedTotItem = False
+                moistureContentNext = False
             End If
             If row.Contains("Moisture Content") Then
-                savedTotItem = True
+                moistureContentNext = True
             End If
             If row.Contains("End Result") Then saveToBoska("", row, "End Result", lastID)
-            If savedFinal Then
-                savedFinal = False
+            If measurementEndNext Then
+                measurementEndNext = False
                 saveToBoska("", row, "Measurement end", lastID)
             End If
-            If row.Contains("Measurement end") Then savedFinal = True
+            If row.Contains("Measurement end") Then measurementEndNext = True
             data = data.Substring(data.IndexOf(Chr(10)) + 1)
         Loop
         refreshDG()
@@ -596,19 +596,19 @@ Public Class Logger
     ''' anything else is discarded with the buffer.
     ''' </summary>
     Sub ProcessDataBoska(dat As Short)
-        dataBoska += Chr(dat)
+        dataRecord += Chr(dat)
         If dat = 10 Then
-            If dataBoska.Contains("---------- END ---------") Then
-                If dataBoska.Contains("-MOISTURE DETERMINATION-") Then
+            If dataRecord.Contains("---------- END ---------") Then
+                If dataRecord.Contains("-MOISTURE DETERMINATION-") Then
                     Try
-                        SaveBoska(dataBoska)
+                        SaveBoska(dataRecord)
                     Catch ex As Exception
                         MsgBox(ex.Message)
                     End Try
                 End If
 
                 strOut = ""
-                dataBoska = ""
+                dataRecord = ""
                 clearText = True
             End If
         End If
@@ -642,9 +642,9 @@ Public Class Logger
                 If datStr.Contains("Max =") Then
                     ' An "mm:ss" time gets an hour prefix so CDate can read it. For example,
                     ' "12:30" gives 12 + 30/60 = 12.5 minutes.
-                    Dim strTempWaktu As Date = CDate("00:" & datStr.Replace("Max =", "").Replace(" ", "").Replace("min:sec", ""))
-                    Dim nilWaktu As Decimal = CDec(strTempWaktu.Second)
-                    nilWaktu = nilWaktu / 60 + strTempWaktu.Minute
+                    Dim waktuMax As Date = CDate("00:" & datStr.Replace("Max =", "").Replace(" ", "").Replace("min:sec", ""))
+                    Dim nilWaktu As Decimal = CDec(waktuMax.Second)
+                    nilWaktu = nilWaktu / 60 + waktuMax.Minute
                     Dim sqlDA As New SqlDataAdapter("insert into Disitest (batchno,machinename,rtc,max)select " & disitestValue & "," & nilWaktu.ToString, sql_conn)
                     sqlDA.SelectCommand.Parameters.AddWithValue("@machinename", MachineName)
                     Dim dt As New DataTable
@@ -809,14 +809,14 @@ Public Class Logger
         End Try
     End Function
     ''' <summary>
-    ''' This runs on a pool thread when the attempt ends. A failed connect leaves ScannerStream
+    ''' This runs on a pool thread when the attempt ends. A failed connect leaves DeviceStream
     ''' unchanged, and the next failed write retries.
     ''' </summary>
     Sub ConnectCallback(ByVal ar As IAsyncResult)
-        Dim client1 As TcpClient = ar.AsyncState
+        Dim client As TcpClient = ar.AsyncState
         Try
-            client1.EndConnect(ar)
-            ScannerStream = ScannerTCPClient.GetStream()
+            client.EndConnect(ar)
+            DeviceStream = DeviceTCPClient.GetStream()
         Catch ex As Exception
         End Try
         connectProcess = False
@@ -829,9 +829,9 @@ Public Class Logger
     Sub Connect()
         If connectProcess Then Exit Sub
         connectProcess = True
-        If ScannerTCPClient IsNot Nothing Then ScannerTCPClient.Close()
-        ScannerTCPClient = New TcpClient()
-        ScannerTCPClient.BeginConnect(IPAddress, CInt(Port), AddressOf ConnectCallback, ScannerTCPClient)
+        If DeviceTCPClient IsNot Nothing Then DeviceTCPClient.Close()
+        DeviceTCPClient = New TcpClient()
+        DeviceTCPClient.BeginConnect(IPAddress, CInt(Port), AddressOf ConnectCallback, DeviceTCPClient)
     End Sub
 
     Private Sub Logger_Resize(sender As Object, e As EventArgs) Handles Me.Resize
@@ -866,16 +866,16 @@ Public Class Logger
         ' is still running.
         tmRead.Enabled = False
         Try
-            If ScannerTCPClient.Connected Then
+            If DeviceTCPClient.Connected Then
                 Me.Text = Me.Name & " Connected"
                 lbStatus.Text = "Status Connection : Connected " & IPAddress
                 Dim statusOK As Boolean = False
 
                 ' This drains every byte available now. Each byte is parsed on the UI thread,
                 ' database writes included.
-                Do While ScannerStream.DataAvailable
+                Do While DeviceStream.DataAvailable
                     statusOK = True
-                    Dim byteOut As Short = ScannerStream.ReadByte()
+                    Dim byteOut As Short = DeviceStream.ReadByte()
                     Dim rawDat As Short = byteOut
                     ' clearText is set when a parser finishes a record. The view is cleared at the
                     ' next printable byte, so the trailing CR/LF of the old record does not blank
@@ -923,7 +923,7 @@ Public Class Logger
             ' exists yet, starts a reconnect.
             Dim cmd As Byte() = New Byte(0) {1}
             Try
-                ScannerStream.Write(cmd, 0, 1)
+                DeviceStream.Write(cmd, 0, 1)
             Catch ex As Exception
                 Connect()
             End Try
