@@ -23,7 +23,6 @@ Public Class Form1
             ' The name shortens two mode texts, e.g. "MettlerLost" becomes "MTMoist".
             frmLogger.Name = drow("MachineName") + " - " + drow("Mode").ToString().Replace("MettlerLost", "MTMoist").Replace("MettlerBoska", "MoistBSK")
             frmLogger.WindowState = FormWindowState.Minimized
-            drow = Nothing
         Next
         Me.Width = 1500
     End Sub

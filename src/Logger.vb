@@ -30,7 +30,7 @@ Public Class Logger
     ''' <summary>
     ''' Port is a Short, so only ports up to 32767 fit.
     ''' </summary>
-    Public Port As Short = "5301"
+    Public Port As Short = 5301
     Dim DeviceTCPClient As TcpClient
     Dim DeviceStream As NetworkStream
     Dim connectProcess As Boolean = False
@@ -47,7 +47,6 @@ Public Class Logger
                 datStr = ""
                 For i As Integer = 1 To x.Length
                     Dim byteOut As Short = x.ReadByte()
-                    Dim dat As Short = byteOut
                     strOut += Chr(byteOut)
 
                     ' Only these four modes parse a replayed file. In the others the bytes reach
@@ -58,7 +57,7 @@ Public Class Logger
                         Case "Disitest".ToLower
                             ProcessDataDisitest(byteOut)
                         Case "Smarttest".ToLower
-                            ProcessDataSmarttest(dat)
+                            ProcessDataSmarttest(byteOut)
                             RichTextBox1.Text += Chr(byteOut)
                         Case "MettlerLost".ToLower
                             ProcessDataMettlerLost(byteOut)
@@ -278,7 +277,7 @@ Public Class Logger
                     oldBuffOut = ""
                 End If
                 If datStr.Contains("Temperature") Then
-                    Dim sqlDA As New SqlDataAdapter("insert into MettlerLost (temp,machinename,rtc)" & "select @temp,@machinename,getdate() select @@identity ID", sql_conn)
+                    Dim sqlDA As New SqlDataAdapter("insert into MettlerLost (temp,machinename,rtc)select @temp,@machinename,getdate() select @@identity ID", sql_conn)
                     ' "Temperature  105 C" gives "105". Every C in the line is removed, not only
                     ' the unit.
                     sqlDA.SelectCommand.Parameters.AddWithValue("@temp", datStr.Replace("Temperature", "").Replace(" ", "").Replace("C", ""))
@@ -336,8 +335,7 @@ Public Class Logger
                     sqlDA.SelectCommand.Parameters.AddWithValue("@tebal", Tebal)
                     sqlDA.SelectCommand.Parameters.AddWithValue("@diameter", Diameter)
                     sqlDA.SelectCommand.Parameters.AddWithValue("@kekerasan", Kekerasan)
-                    Dim dt As New DataTable
-                    sqlDA.Fill(dt)
+                    sqlDA.Fill(New DataSet)
 
                     refreshDG()
                 Catch ex As Exception
@@ -470,9 +468,8 @@ Public Class Logger
                     sqlDA.Fill(New DataSet)
                 End If
                 If row.Contains("Balance Type") Then
-                    Dim txt As String = row.Replace("Balance Type", "").Replace(" ", "")
                     sqlDA = New SqlDataAdapter("update historymettler set balanceType=@balancetype where historymettlerid=" & lastID.ToString, sql_conn)
-                    sqlDA.SelectCommand.Parameters.AddWithValue("@balancetype", txt)
+                    sqlDA.SelectCommand.Parameters.AddWithValue("@balancetype", row.Replace("Balance Type", "").Replace(" ", ""))
                     sqlDA.Fill(New DataSet)
                 End If
 
@@ -505,8 +502,7 @@ Public Class Logger
                         ' number 1 and value 85.2. The value needs a separator after it, which the
                         ' unit provides.
                         dataRecord = dataRecord.Replace("     ", ";").Replace(" ", ";")
-                        Dim str As String
-                        str = dataRecord
+                        Dim str As String = dataRecord
                         Dim Tipe As String, SN As String, TestMode As String, Number As String, Value As String
                         Tipe = str.Substring(0, str.IndexOf(";"))
                         str = str.Substring(str.IndexOf(";") + 1)
@@ -647,8 +643,7 @@ Public Class Logger
                     nilWaktu = nilWaktu / 60 + waktuMax.Minute
                     Dim sqlDA As New SqlDataAdapter("insert into Disitest (batchno,machinename,rtc,max)select " & disitestValue & "," & nilWaktu.ToString, sql_conn)
                     sqlDA.SelectCommand.Parameters.AddWithValue("@machinename", MachineName)
-                    Dim dt As New DataTable
-                    sqlDA.Fill(dt)
+                    sqlDA.Fill(New DataSet)
                     refreshDG()
                 End If
                 datStr = ""
@@ -668,7 +663,6 @@ Public Class Logger
     ''' </summary>
     Public Function Decrypt(ByVal cipherText As String, ByVal passPhrase As String, ByVal saltvalue As String) As String
 
-        Dim hashAlgorithm As String = "SHA1"
         Dim passwordIterations As Integer = 2
         Dim initVector As String = "@1B2c3D4e5F6g7H8"
         Dim keySize As Integer = 256
@@ -689,8 +683,7 @@ Public Class Logger
         Dim DecryptedCount As Integer = decryptStream.Read(plainTextBytes, 0, plainTextBytes.Length)
         memStream.Close()
         decryptStream.Close()
-        Dim PlainText As String = System.Text.Encoding.UTF8.GetString(plainTextBytes, 0, DecryptedCount)
-        Return PlainText
+        Return System.Text.Encoding.UTF8.GetString(plainTextBytes, 0, DecryptedCount)
 
     End Function
 
@@ -704,7 +697,6 @@ Public Class Logger
     End Function
 
     Public Function Encrypt(ByVal plainText As String, ByVal PassPhrase As String, ByVal SaltValue As String, Optional ByVal ToInteger As Boolean = False) As String
-        Dim hashAlgorithm As String = "SHA1"
         Dim passwordIterations As Integer = 2
         Dim initVector As String = "@1B2c3D4e5F6g7H8"  'must be 16 bytes
         Dim keySize As Integer = 256                      '256,192,128,
@@ -831,7 +823,7 @@ Public Class Logger
         connectProcess = True
         If DeviceTCPClient IsNot Nothing Then DeviceTCPClient.Close()
         DeviceTCPClient = New TcpClient()
-        DeviceTCPClient.BeginConnect(IPAddress, CInt(Port), AddressOf ConnectCallback, DeviceTCPClient)
+        DeviceTCPClient.BeginConnect(IPAddress, Port, AddressOf ConnectCallback, DeviceTCPClient)
     End Sub
 
     Private Sub Logger_Resize(sender As Object, e As EventArgs) Handles Me.Resize
@@ -876,7 +868,6 @@ Public Class Logger
                 Do While DeviceStream.DataAvailable
                     statusOK = True
                     Dim byteOut As Short = DeviceStream.ReadByte()
-                    Dim rawDat As Short = byteOut
                     ' clearText is set when a parser finishes a record. The view is cleared at the
                     ' next printable byte, so the trailing CR/LF of the old record does not blank
                     ' it early.
@@ -902,7 +893,7 @@ Public Class Logger
                             strOut += Chr(byteOut)
                             ProcessDataDisitest(byteOut)
                         Case "Smarttest".ToLower
-                            ProcessDataSmarttest(rawDat)
+                            ProcessDataSmarttest(byteOut)
                             RichTextBox1.Text += Chr(byteOut)
                         Case "MettlerLost".ToLower
                             strOut += Chr(byteOut)
