@@ -400,8 +400,8 @@ Public Class Logger
         Dim dt As New DataTable
         sqlDA.Fill(dt)
         Dim lastID As Integer = dt.Rows(0)("LastID")
-        Do While (data.IndexOf(Chr(10)) > -1)
-            Dim row As String = data.Substring(0, data.IndexOf(Chr(10)))
+        Do While (data.IndexOf(ControlChars.Lf) > -1)
+            Dim row As String = data.Substring(0, data.IndexOf(ControlChars.Lf))
             If row.IndexOf(":") > -1 Then
                 ' Any row containing ":" is taken as the date and time, with its first two fields
                 ' swapped: "DD.MM.YYYY hh:mm" becomes "MM-DD-YYYY hh:mm". A later such row
@@ -477,7 +477,7 @@ Public Class Logger
 
             End Try
             ' Each pass drops the line just handled, so text after the last LF is never parsed.
-            data = data.Substring(data.IndexOf(Chr(10)) + 1)
+            data = data.Substring(data.IndexOf(ControlChars.Lf) + 1)
         Loop
         refreshDG()
     End Sub
@@ -514,7 +514,7 @@ Public Class Logger
                         str = str.Substring(str.IndexOf(";") + 1)
                         Value = str.Substring(0, str.IndexOf(";"))
                         Try
-                            Value = Value.Substring(0, str.IndexOf(Chr(10)))
+                            Value = Value.Substring(0, str.IndexOf(ControlChars.Lf))
                         Catch ex As Exception
 
                         End Try
@@ -553,8 +553,8 @@ Public Class Logger
         sqlDA.Fill(dt)
         Dim lastID As Integer = dt.Rows(0)("LastID")
         Dim afterAccessories As Boolean = False, moistureContentNext As Boolean = False, measurementEndNext As Boolean = False
-        Do While (data.IndexOf(Chr(10)) > -1)
-            Dim row As String = data.Substring(0, data.IndexOf(Chr(10)))
+        Do While (data.IndexOf(ControlChars.Lf) > -1)
+            Dim row As String = data.Substring(0, data.IndexOf(ControlChars.Lf))
             ' Rows are matched by label. "Moisture Content" and "Measurement end" carry their
             ' value on the next line, so their flags are set after the check and act on the
             ' following row.
@@ -582,7 +582,7 @@ Public Class Logger
                 saveToBoska("", row, "Measurement end", lastID)
             End If
             If row.Contains("Measurement end") Then measurementEndNext = True
-            data = data.Substring(data.IndexOf(Chr(10)) + 1)
+            data = data.Substring(data.IndexOf(ControlChars.Lf) + 1)
         Loop
         refreshDG()
     End Sub
@@ -972,8 +972,8 @@ Public Class Logger
                                  Invoke(Sub()
                                             RichTextBox1.Text = strIn
                                         End Sub)
-                                 Do While (strIn.IndexOf(Chr(10)) > -1)
-                                     Dim row As String = strIn.Substring(0, strIn.IndexOf(Chr(10))).Replace(vbCr, "")
+                                 Do While (strIn.IndexOf(ControlChars.Lf) > -1)
+                                     Dim row As String = strIn.Substring(0, strIn.IndexOf(ControlChars.Lf)).Replace(vbCr, "")
                                      ' The first field is skipped. The rest must be
                                      ' Number;Deskripsi;HRD;Value;Counter;RSO;date;time. A line
                                      ' with fewer than eight separators throws and sends the whole
@@ -1021,7 +1021,7 @@ Public Class Logger
                                                     lbStatus.Text = "Status : " & ex.Message
                                                 End Sub)
                                      End Try
-                                     strIn = strIn.Substring(strIn.IndexOf(Chr(10)) + 1)
+                                     strIn = strIn.Substring(strIn.IndexOf(ControlChars.Lf) + 1)
                                  Loop
 
                                  ' Processed and Error must exist under the folder, and a file
