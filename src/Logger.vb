@@ -639,7 +639,7 @@ Public Class Logger
                     ' An "mm:ss" time gets an hour prefix so CDate can read it. For example,
                     ' "12:30" gives 12 + 30/60 = 12.5 minutes.
                     Dim waktuMax As Date = CDate("00:" & datStr.Replace("Max =", "").Replace(" ", "").Replace("min:sec", ""))
-                    Dim nilWaktu As Decimal = CDec(waktuMax.Second)
+                    Dim nilWaktu As Decimal = waktuMax.Second
                     nilWaktu = nilWaktu / 60 + waktuMax.Minute
                     Dim sqlDA As New SqlDataAdapter("insert into Disitest (batchno,machinename,rtc,max)select " & disitestValue & "," & nilWaktu.ToString, sql_conn)
                     sqlDA.SelectCommand.Parameters.AddWithValue("@machinename", MachineName)
